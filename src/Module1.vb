@@ -56,6 +56,7 @@ Module Module1
         End If
         If Regex.Match(args(intCurrentFile), "-license", RegexOptions.IgnoreCase).Success Then
             PrintLicense()
+            intCurrentFile += 1
             If args.Length = 1 Then
                 Exit Sub
             End If
