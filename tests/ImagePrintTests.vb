@@ -5,6 +5,7 @@ Imports Xunit
 ' Runs the built ImagePrint.exe with mono, as a user does, against the stand-in printer of
 ' stubs/printer.sh; a page it prints is a "%%Page:" line in the ImagePrint queue's file.
 Public Class ImagePrintTests
+    Const DefaultPrinter As String = Nothing
     Const PrintedFile As String = "/var/spool/imageprint/ImagePrint.ps"
     Shared ReadOnly TestsDir As String = Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "../../.."))
 
@@ -17,7 +18,8 @@ Public Class ImagePrintTests
         Next
         info.WorkingDirectory = TestsDir
         info.RedirectStandardOutput = True
-        info.Environment("PRINTER") = printer
+        info.Environment.Remove("PRINTER")
+        If printer IsNot Nothing Then info.Environment("PRINTER") = printer
         Using p = Process.Start(info)
             Dim output = p.StandardOutput.ReadToEnd()
             p.WaitForExit()
@@ -41,14 +43,14 @@ Public Class ImagePrintTests
 
     <Fact>
     Sub NoArgumentsPrintsHelp()
-        Dim output = Run("ImagePrint")
+        Dim output = Run(DefaultPrinter)
         Assert.StartsWith("ImagePrint - Version 1.0.0" & vbLf & "Copyright (c) Example Software Group" & vbLf, output)
         Assert.Contains("ImagePrint.exe [Options] [Image File to Print]", output)
     End Sub
 
     <Fact>
     Sub LicenseAlonePrintsLicenceAndNoJob()
-        Dim output = Run("ImagePrint", "-license")
+        Dim output = Run(DefaultPrinter, "-license")
         Assert.StartsWith("ImagePrint - Version 1.0.0" & vbLf & "Copyright (c) Example Software Group" & vbLf & "All rights reserved.", output)
         Assert.Contains("Neither the name of Example Software Group", output)
         Assert.DoesNotContain("Settings Parsed.", output)
@@ -57,7 +59,7 @@ Public Class ImagePrintTests
 
     <Fact>
     Sub LargeImageShrinksToFitAndIsCentred()
-        Dim output = Run("ImagePrint", "tall.png")
+        Dim output = Run(DefaultPrinter, "tall.png")
         Assert.Contains("850 x 1100", output)
         Assert.Contains("Printer DPI: 300 x 300", output)
         Assert.Contains("Scale Factor: 1.363636" & vbLf & "Draw Image (58.33334,0,733.3333,1100)", output)
@@ -66,12 +68,12 @@ Public Class ImagePrintTests
 
     <Fact>
     Sub PaperWidthLimitsAnImageWiderThanThePageRatio()
-        Assert.Contains("Scale Factor: 1.568627" & vbLf & "Draw Image (0,125,850,850)", Run("ImagePrint", "square.png"))
+        Assert.Contains("Scale Factor: 1.568627" & vbLf & "Draw Image (0,125,850,850)", Run(DefaultPrinter, "square.png"))
     End Sub
 
     <Fact>
     Sub SeveralImagesOnePageEachWideTurnedMissingLeftEmpty()
-        Dim output = Run("ImagePrint", "wide.png", "nope.png", "tall.png")
+        Dim output = Run(DefaultPrinter, "wide.png", "nope.png", "tall.png")
         Dim drawn = "Draw Image (58.33334,0,733.3333,1100)"
         Assert.Equal(2, output.Split(drawn).Length - 1)
         Assert.Contains(drawn & vbLf & "File not found: nope.png" & vbLf & "850 x 1100", output)
@@ -80,26 +82,26 @@ Public Class ImagePrintTests
 
     <Fact>
     Sub AllowUpScaleGrowsSmallImageElseNaturalSize()
-        Assert.Contains("Scale Factor: 0.1818182" & vbLf & "Draw Image (150,0,550,1100)", Run("ImagePrint", "-allowupscale", "small.png"))
-        Assert.Contains("Scale Factor: 1" & vbLf & "Draw Image (375,450,100,200)", Run("ImagePrint", "small.png"))
+        Assert.Contains("Scale Factor: 0.1818182" & vbLf & "Draw Image (150,0,550,1100)", Run(DefaultPrinter, "-allowupscale", "small.png"))
+        Assert.Contains("Scale Factor: 1" & vbLf & "Draw Image (375,450,100,200)", Run(DefaultPrinter, "small.png"))
     End Sub
 
     <Fact>
     Sub FixedScaleTwoPrintsHalfSize()
-        Assert.Contains("Scale Factor: 2" & vbLf & "Draw Image (400,500,50,100)", Run("ImagePrint", "-fixedscale=2", "small.png"))
+        Assert.Contains("Scale Factor: 2" & vbLf & "Draw Image (400,500,50,100)", Run(DefaultPrinter, "-fixedscale=2", "small.png"))
     End Sub
 
     <Fact>
     Sub DefaultDpiStandsInForPrinterWithoutDpi()
         Dim output = Run("NoDpi", "-defaultdpi=100", "small.png")
         Assert.Contains("Printer DPI: 0 x 0" & vbLf & "New Printer DPI: 100 x 100" & vbLf & "Scale Factor: 1" & vbLf & "Draw Image (263.5,284.5,300,600)", output)
-        Assert.Equal("Invalid DPI Value." & vbLf, Run("ImagePrint", "-defaultdpi=0", "small.png"))
+        Assert.Equal("Invalid DPI Value." & vbLf, Run(DefaultPrinter, "-defaultdpi=0", "small.png"))
         Assert.Equal(-1, PrintedPages())
     End Sub
 
     <Fact>
     Sub LicenseFollowedByFilePrintsLicenceThenFileOnPageOne()
-        Dim output = Run("ImagePrint", "-license", "small.png")
+        Dim output = Run(DefaultPrinter, "-license", "small.png")
         Assert.Contains("All rights reserved.", output)
         Assert.DoesNotContain("File not found", output)
         Assert.Contains("Draw Image (375,450,100,200)", output)
