@@ -3,13 +3,13 @@
 # PostScript driver. Run as root; safe to run twice. Queue ImagePrint (the default) keeps each job
 # as the PostScript file $OUT, overwritten by the next job; queue NoDpi is raw and reports no dpi.
 set -e
-OUT=${OUT:-/var/spool/imageprint/ImagePrint.ps}
+OUT=/var/spool/imageprint/ImagePrint.ps
 command -v cupsd >/dev/null && command -v lpadmin >/dev/null ||
   DEBIAN_FRONTEND=noninteractive apt-get install -y cups cups-client
 grep -q '^FileDevice Yes' /etc/cups/cups-files.conf || echo 'FileDevice Yes' >> /etc/cups/cups-files.conf
 pgrep -x cupsd >/dev/null || cupsd
 for i in $(seq 30); do lpstat -r >/dev/null 2>&1 && break; sleep 1; done
-mkdir -p "$(dirname "$OUT")"; chmod 777 "$(dirname "$OUT")"
+mkdir -p "$(dirname "$OUT")"
 lpadmin -p ImagePrint -E -v "file:$OUT" -m drv:///sample.drv/generic.ppd
 lpadmin -p NoDpi -E -v file:/dev/null -m raw
 lpadmin -d ImagePrint

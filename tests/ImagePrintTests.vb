@@ -67,7 +67,7 @@ Public Class ImagePrintTests
     End Sub
 
     <Fact>
-    Sub PaperWidthLimitsAnImageWiderThanThePageRatio()
+    Sub PaperWidthLimitsASquareImage()
         Assert.Contains("Scale Factor: 1.568627" & vbLf & "Draw Image (0,125,850,850)", Run(DefaultPrinter, "square.png"))
     End Sub
 
