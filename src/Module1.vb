@@ -45,22 +45,23 @@ Module Module1
             End If
             intCurrentFile += 1
         End If
-        If Regex.Match(args(intCurrentFile), "-fixedscale=[\.0-9]+", RegexOptions.IgnoreCase).Success Then
+        If intCurrentFile < args.Length AndAlso Regex.Match(args(intCurrentFile), "-fixedscale=[\.0-9]+", RegexOptions.IgnoreCase).Success Then
             sngFixedScale = CType(Val(Regex.Match(args(intCurrentFile), "-fixedscale=([\.0-9]+)", RegexOptions.IgnoreCase).Result("$1")), Single)
             boolFixedScale = True
             intCurrentFile += 1
         End If
-        If Regex.Match(args(intCurrentFile), "-allowupscale", RegexOptions.IgnoreCase).Success Then
+        If intCurrentFile < args.Length AndAlso Regex.Match(args(intCurrentFile), "-allowupscale", RegexOptions.IgnoreCase).Success Then
             boolAllowUpScale = True
             intCurrentFile += 1
         End If
-        If Regex.Match(args(intCurrentFile), "-license", RegexOptions.IgnoreCase).Success Then
+        If intCurrentFile < args.Length AndAlso Regex.Match(args(intCurrentFile), "-license", RegexOptions.IgnoreCase).Success Then
             PrintLicense()
             intCurrentFile += 1
             If args.Length = 1 Then
                 Exit Sub
             End If
         End If
+        If intCurrentFile = args.Length Then Exit Sub
         Console.WriteLine("Settings Parsed.")
 
         AddHandler PrintDoc.PrintPage, AddressOf PrintPageHandler
@@ -146,9 +147,9 @@ vbTab & vbTab & vbTab & "Defaults to 200dpi." & vbCrLf & _
         Dim imOriginal As Image = Image.FromFile(strFileNames(intCurrentFile))
         intCurrentFile += 1
 
-        ' Only a wide image on tall, portrait paper is turned; a tall image on wide paper is left
-        ' as it is.
-        If imOriginal.Width - imOriginal.Height > 0 And (args.PageSettings.PaperSize.Width - args.PageSettings.PaperSize.Height) < 0 _
+        ' A wide image on tall paper, or a tall image on wide paper, is turned so that its long side
+        ' lies along the paper's long side.
+        If Sign(imOriginal.Width - imOriginal.Height) * Sign(args.PageSettings.PaperSize.Width - args.PageSettings.PaperSize.Height) < 0 _
             AndAlso Not args.PageSettings.Landscape Then
             imOriginal.RotateFlip(RotateFlipType.Rotate90FlipNone)
         End If
@@ -231,5 +232,6 @@ vbTab & vbTab & vbTab & "Defaults to 200dpi." & vbCrLf & _
             & sXYDraw.X & "," & sXYDraw.Y & ")")
         args.Graphics.DrawImage(imOriginal, sXYImage.X, sXYImage.Y, _
             sXYDraw.X, sXYDraw.Y)
+        imOriginal.Dispose()
     End Sub
 End Module

@@ -64,6 +64,10 @@ Public Class ImagePrintTests
         Assert.Contains("Printer DPI: 300 x 300", output)
         Assert.Contains("Scale Factor: 1.363636" & vbLf & "Draw Image (58.33334,0,733.3333,1100)", output)
         Assert.Equal(1, PrintedPages())
+        ' On wide paper the tall image is turned, and fits.
+        output = Run("Wide", "tall.png")
+        Assert.Contains("1700 x 1100" & vbLf, output)
+        Assert.Contains("Scale Factor: 1" & vbLf & "Draw Image (100,50,1500,1000)", output)
     End Sub
 
     <Fact>
@@ -84,6 +88,8 @@ Public Class ImagePrintTests
     Sub AllowUpScaleGrowsSmallImageElseNaturalSize()
         Assert.Contains("Scale Factor: 0.1818182" & vbLf & "Draw Image (150,0,550,1100)", Run(DefaultPrinter, "-allowupscale", "small.png"))
         Assert.Contains("Scale Factor: 1" & vbLf & "Draw Image (375,450,100,200)", Run(DefaultPrinter, "small.png"))
+        Assert.Equal("", Run(DefaultPrinter, "-allowupscale"))
+        Assert.Equal(-1, PrintedPages())
     End Sub
 
     <Fact>
