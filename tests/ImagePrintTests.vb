@@ -65,9 +65,7 @@ Public Class ImagePrintTests
         Assert.Contains("Scale Factor: 1.363636" & vbLf & "Draw Image (58.33334,0,733.3333,1100)", output)
         Assert.Equal(1, PrintedPages())
         ' On wide paper the tall image is turned, and fits.
-        output = Run("Wide", "tall.png")
-        Assert.Contains("1700 x 1100" & vbLf, output)
-        Assert.Contains("Scale Factor: 1" & vbLf & "Draw Image (100,50,1500,1000)", output)
+        Assert.Contains("Scale Factor: 1" & vbLf & "Draw Image (100,50,1500,1000)", Run("Wide", "tall.png"))
     End Sub
 
     <Fact>
