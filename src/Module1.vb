@@ -38,7 +38,7 @@ Module Module1
         ' Options are recognised only in this order, each at most once; every match moves
         ' intCurrentFile past it, so printing starts at the first unmatched argument.
         If Regex.Match(args(intCurrentFile), "-defaultdpi=[0-9]+", RegexOptions.IgnoreCase).Success Then
-            intDefaultRes = CInt(Val(Regex.Match(args(intCurrentFile), "-defaultdpi=([0-9]+)", RegexOptions.IgnoreCase).Result("$1")))
+            intDefaultRes = Val(Regex.Match(args(intCurrentFile), "-defaultdpi=([0-9]+)", RegexOptions.IgnoreCase).Result("$1"))
             If intDefaultRes < 1 Then
                 Console.WriteLine("Invalid DPI Value.")
                 Exit Sub
@@ -46,7 +46,7 @@ Module Module1
             intCurrentFile += 1
         End If
         If intCurrentFile < args.Length AndAlso Regex.Match(args(intCurrentFile), "-fixedscale=[\.0-9]+", RegexOptions.IgnoreCase).Success Then
-            sngFixedScale = CType(Val(Regex.Match(args(intCurrentFile), "-fixedscale=([\.0-9]+)", RegexOptions.IgnoreCase).Result("$1")), Single)
+            sngFixedScale = Val(Regex.Match(args(intCurrentFile), "-fixedscale=([\.0-9]+)", RegexOptions.IgnoreCase).Result("$1"))
             boolFixedScale = True
             intCurrentFile += 1
         End If
